@@ -33,7 +33,7 @@ Public Class JflToDocxConverter
         Return ""
     End Function
     Private Shared Function IsInsideFolder(ByVal sFolder As String, ByVal sPath As String) As Boolean
-        Dim sBase As String = Path.GetFullPath(If(sFolder = "", "\", sFolder)).TrimEnd("\"c, "/"c) & "\"
+        Dim sBase As String = Path.GetFullPath(If(sFolder = "", "\", sFolder)).TrimEnd("\"c, "/"c) & Path.DirectorySeparatorChar
         Return Path.GetFullPath(sPath).StartsWith(sBase, StringComparison.OrdinalIgnoreCase)
     End Function
     Private Function LookUpPostcode(ByVal sGEOM As String) As String
@@ -523,8 +523,8 @@ Public Class JflToDocxConverter
                     Dim myChildFormList As List(Of String) = GetFormChildrenList(sParentCLass)
                     If myChildFormList.Count > 0 Then 'no child form, no need to process
                         Dim sParentFOID As String = ExtractJSONfield("_FOID", sLine)
+                        Dim iIteration As Integer = 0
                         For Each sSingleLine As String In sLines
-                            Dim iIteration As Integer = 0
                             Dim sChildClass As String = ExtractJSONfield("_CLASS", sSingleLine)
                             If Not sChildClass = "" Then 'we have an actual childclass
                                 Dim sChildJoinField As String = GetFormJoinField(sChildClass, sParentCLass)

@@ -238,7 +238,7 @@ Public Class clsProfileGraph
         g.DrawLines(GasPen, lpixpts.ToArray)
         g.Dispose()
 
-        bmp.Save(sJPG)
+        bmp.Save(IO.Path.GetFullPath(sJPG))
 
         Return True
 
