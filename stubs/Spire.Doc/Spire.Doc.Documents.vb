@@ -20,10 +20,6 @@ Namespace Spire.Doc.Documents
         Inherits DocumentObject
         Private Shared _iPictureCount As Integer = 0
 
-        Friend Sub New(ByVal el As OpenXmlElement, ByVal part As OpenXmlPart)
-            MyBase.New(el, part)
-        End Sub
-
         ''' <summary>All of the paragraph's text; set, it becomes one run in the first run's format.</summary>
         Public Property Text As String
             Get
@@ -60,7 +56,7 @@ Namespace Spire.Doc.Documents
             _iPictureCount += 1
             Dim run As New W.Run(String.Format(sPictureRun, Part.GetIdOfPart(image), _iPictureCount))
             Element.AppendChild(run)
-            Dim picture As New Fields.DocPicture(run, Part)
+            Dim picture As Fields.DocPicture = Create(Of Fields.DocPicture)(run, Part)
             Using ms As New MemoryStream(bytes), img As System.Drawing.Image = System.Drawing.Image.FromStream(ms)
                 picture.Width = img.Width * 0.75F
                 picture.Height = img.Height * 0.75F

@@ -6,10 +6,6 @@ Namespace Spire.Doc.Fields
         Inherits DocumentObject
         Private Const iEmuPerPoint As Integer = 12700
 
-        Friend Sub New(ByVal el As OpenXmlElement, ByVal part As OpenXmlPart)
-            MyBase.New(el, part)
-        End Sub
-
         ''' <summary>The width in points, as the picture is shown in the document.</summary>
         Public Property Width As Single
             Get

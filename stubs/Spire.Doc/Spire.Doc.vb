@@ -10,13 +10,12 @@ Namespace Spire.Doc
 
     ''' <summary>A part of a document (section, paragraph, table, row, cell, header) over its Open XML element.</summary>
     Public Class DocumentObject
-        Friend ReadOnly Element As OpenXmlElement
-        Friend ReadOnly Part As OpenXmlPart
+        Friend Element As OpenXmlElement
+        Friend Part As OpenXmlPart
 
-        Friend Sub New(ByVal el As OpenXmlElement, ByVal part As OpenXmlPart)
-            Element = el
-            Me.Part = part
-        End Sub
+        Friend Shared Function Create(Of T As {DocumentObject, New})(ByVal el As OpenXmlElement, ByVal part As OpenXmlPart) As T
+            Return New T With {.Element = el, .Part = part}
+        End Function
 
         Public ReadOnly Property DocumentObjectType As Documents.DocumentObjectType
             Get
@@ -27,11 +26,11 @@ Namespace Spire.Doc
         End Property
 
         Friend Shared Function Wrap(ByVal el As OpenXmlElement, ByVal part As OpenXmlPart) As DocumentObject
-            If TypeOf el Is W.Paragraph Then Return New Documents.Paragraph(el, part)
-            If TypeOf el Is W.Table Then Return New Table(el, part)
-            If TypeOf el Is W.TableRow Then Return New TableRow(el, part)
-            If TypeOf el Is W.TableCell Then Return New TableCell(el, part)
-            Return New DocumentObject(el, part)
+            If TypeOf el Is W.Paragraph Then Return Create(Of Documents.Paragraph)(el, part)
+            If TypeOf el Is W.Table Then Return Create(Of Table)(el, part)
+            If TypeOf el Is W.TableRow Then Return Create(Of TableRow)(el, part)
+            If TypeOf el Is W.TableCell Then Return Create(Of TableCell)(el, part)
+            Return Create(Of DocumentObject)(el, part)
         End Function
 
         ''' <summary>The element's children of one kind, in order.</summary>
@@ -197,10 +196,10 @@ Namespace Spire.Doc
                 For Each el As OpenXmlElement In sect.Element.ChildElements
                     If TypeOf el Is W.Table Then
                         For Each row As W.TableRow In el.Elements(Of W.TableRow)()
-                            lstLines.Add(String.Join(" | ", row.Elements(Of W.TableCell)().Select(Function(c) String.Join(" ", c.Elements(Of W.Paragraph)().Select(Function(p) New Documents.Paragraph(p, Nothing).Text)))))
+                            lstLines.Add(String.Join(" | ", row.Elements(Of W.TableCell)().Select(Function(c) String.Join(" ", c.Elements(Of W.Paragraph)().Select(Function(p) DocumentObject.Create(Of Documents.Paragraph)(p, Nothing).Text)))))
                         Next
                     ElseIf TypeOf el Is W.Paragraph Then
-                        lstLines.Add(New Documents.Paragraph(el, Nothing).Text)
+                        lstLines.Add(DocumentObject.Create(Of Documents.Paragraph)(el, Nothing).Text)
                     End If
                 Next
             Next
@@ -223,13 +222,14 @@ Namespace Spire.Doc
         Friend ReadOnly SectPr As W.SectionProperties
 
         Friend Sub New(ByVal container As W.Body, ByVal sectPr As W.SectionProperties, ByVal part As OpenXmlPart)
-            MyBase.New(container, part)
+            Element = container
+            Me.Part = part
             Me.SectPr = sectPr
         End Sub
 
         Public ReadOnly Property Body As Body
             Get
-                Return New Body(Element, Part)
+                Return Create(Of Body)(Element, Part)
             End Get
         End Property
 
@@ -251,23 +251,19 @@ Namespace Spire.Doc
                 Dim lst As New List(Of HeaderFooter)
                 For Each ref As W.HeaderFooterReferenceType In SectPr.Elements(Of W.HeaderFooterReferenceType)()
                     Dim refPart As OpenXmlPart = Nothing
-                    If Part.TryGetPartById(ref.Id, refPart) Then lst.Add(New HeaderFooter(refPart.RootElement, refPart))
+                    If Part.TryGetPartById(ref.Id, refPart) Then lst.Add(Create(Of HeaderFooter)(refPart.RootElement, refPart))
                 Next
                 Return lst
             End Get
         End Property
 
         Public Function AddParagraph() As Documents.Paragraph
-            Return New Documents.Paragraph(Element.AppendChild(New W.Paragraph()), Part)
+            Return Create(Of Documents.Paragraph)(Element.AppendChild(New W.Paragraph()), Part)
         End Function
     End Class
 
     Public Class Body
         Inherits DocumentObject
-
-        Friend Sub New(ByVal el As OpenXmlElement, ByVal part As OpenXmlPart)
-            MyBase.New(el, part)
-        End Sub
 
         Public ReadOnly Property ChildObjects As DocumentObjectCollection(Of DocumentObject)
             Get
@@ -279,10 +275,6 @@ Namespace Spire.Doc
     Public Class HeaderFooter
         Inherits DocumentObject
 
-        Friend Sub New(ByVal el As OpenXmlElement, ByVal part As OpenXmlPart)
-            MyBase.New(el, part)
-        End Sub
-
         Public ReadOnly Property Tables As DocumentObjectCollection(Of Table)
             Get
                 Return Children(Of Table)()
@@ -292,10 +284,6 @@ Namespace Spire.Doc
 
     Public Class Table
         Inherits DocumentObject
-
-        Friend Sub New(ByVal el As OpenXmlElement, ByVal part As OpenXmlPart)
-            MyBase.New(el, part)
-        End Sub
 
         Public ReadOnly Property Rows As DocumentObjectCollection(Of TableRow)
             Get
@@ -311,7 +299,7 @@ Namespace Spire.Doc
                     child.Remove()
                 Next
             Next
-            Return New TableRow(Element.AppendChild(row), Part)
+            Return Create(Of TableRow)(Element.AppendChild(row), Part)
         End Function
 
         Public Function AddRow(ByVal iCells As Integer) As TableRow
@@ -319,7 +307,7 @@ Namespace Spire.Doc
             For i As Integer = 1 To iCells
                 row.AppendChild(New W.TableCell())
             Next
-            Return New TableRow(Element.AppendChild(row), Part)
+            Return Create(Of TableRow)(Element.AppendChild(row), Part)
         End Function
 
         Public Sub ApplyVerticalMerge(ByVal iColumn As Integer, ByVal iStartRow As Integer, ByVal iEndRow As Integer)
@@ -335,10 +323,6 @@ Namespace Spire.Doc
     Public Class TableRow
         Inherits DocumentObject
 
-        Friend Sub New(ByVal el As OpenXmlElement, ByVal part As OpenXmlPart)
-            MyBase.New(el, part)
-        End Sub
-
         Public ReadOnly Property Cells As DocumentObjectCollection(Of TableCell)
             Get
                 Return Children(Of TableCell)()
@@ -349,10 +333,6 @@ Namespace Spire.Doc
     Public Class TableCell
         Inherits DocumentObject
 
-        Friend Sub New(ByVal el As OpenXmlElement, ByVal part As OpenXmlPart)
-            MyBase.New(el, part)
-        End Sub
-
         Public ReadOnly Property Paragraphs As DocumentObjectCollection(Of Documents.Paragraph)
             Get
                 Return Children(Of Documents.Paragraph)()
@@ -360,7 +340,7 @@ Namespace Spire.Doc
         End Property
 
         Public Function AddParagraph() As Documents.Paragraph
-            Return New Documents.Paragraph(Element.AppendChild(New W.Paragraph()), Part)
+            Return Create(Of Documents.Paragraph)(Element.AppendChild(New W.Paragraph()), Part)
         End Function
     End Class
 
