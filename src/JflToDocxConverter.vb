@@ -46,8 +46,9 @@ Public Class JflToDocxConverter
         Dim bytes As Byte() = File.ReadAllBytes(path)
 
         Using ms As New MemoryStream(bytes)
-            Dim img As Image = Image.FromStream(ms)
-            Return img
+            Using img As Image = Image.FromStream(ms)
+                Return New Bitmap(img)
+            End Using
         End Using
     End Function
 
@@ -108,13 +109,17 @@ Public Class JflToDocxConverter
                 Dim bytes As Byte() = File.ReadAllBytes(sImageFilename)
 
                 If Not dImageRatio = 1 Then
-                    Dim sourceImage = New Bitmap(LoadImageFromFileNoLocking(sImageFilename))
+                    Dim sourceImage As Image = LoadImageFromFileNoLocking(sImageFilename)
                     Dim myNewBitMap As New Bitmap(sourceImage.Width, Convert.ToInt32(sourceImage.Height * dImageRatio))
                     Dim g As Graphics = Graphics.FromImage(myNewBitMap)
                     g.DrawImage(sourceImage, 0, 0, sourceImage.Width, sourceImage.Height)
                     g.Dispose()
                     sourceImage.Dispose()
-                    sourceImage = myNewBitMap.clone
+                    Using ms As New MemoryStream
+                        myNewBitMap.Save(ms, ImageFormat.Jpeg)
+                        bytes = ms.ToArray
+                    End Using
+                    myNewBitMap.Dispose()
                 End If
 
                 Dim pic As DocPicture = myPara.AppendPicture(bytes)
@@ -447,7 +452,7 @@ Public Class JflToDocxConverter
         For Each sFormFile As String In sFormFiles
             Dim sForm1line As String = ReadCompleteFile(sFormFile)
             Dim sChildList As String = ExtractJSONfield("ChildFeatures", sForm1line)
-            If sChildList.Contains(sChildForm) Then
+            If sChildList.Split(",").Contains(sChildForm) Then
                 lout.Add(System.IO.Path.GetFileNameWithoutExtension(sFormFile))
             End If
         Next
@@ -532,7 +537,7 @@ Public Class JflToDocxConverter
                                     Dim sChildFieldVal As String = ExtractJSONfield(sChildJoinField, sSingleLine)
                                     If sChildFieldVal = sParentFOID Then 'child belongs to, consume and replace lastParentID with FOID
                                         sLine = ConsumeChild(sLine, sSingleLine, sChildClass, (iIteration + 1).ToString)
-                                        sLine = ConsumeChild(sLine, sJOBFirstLine, "JobCard", "")
+                                        If Not bHit Then sLine = ConsumeChild(sLine, sJOBFirstLine, "JobCard", "")
                                         bHit = True
                                         iIteration += 1
                                     End If
@@ -566,7 +571,7 @@ Public Class JflToDocxConverter
                                         If sFOD = sParentFOID Then
                                             logtofile("consume:" & sParentFOID)
                                             sLine = ConsumeChild(sLine, sSingleLine, sParentLineClass, "")
-                                            sLine = ConsumeChild(sLine, sJOBFirstLine, "JobCard", "")
+                                            If Not bHit Then sLine = ConsumeChild(sLine, sJOBFirstLine, "JobCard", "")
                                             bHit = True
                                             logtofile("sLine:" & sLine)
                                         End If
@@ -610,77 +615,77 @@ Public Class JflToDocxConverter
         End If
         If GetConfigSetting("DOCXWARNOVERWRITE") = "1" Then _bAllowUserInteact = True
 
-        Dim sr As StreamReader = New StreamReader(sJFL)
-        Do While sr.Peek <> -1
-            Dim sLine As String = sr.ReadLine()
-            Dim sCLASS As String = ExtractJSONfield("_CLASS", sLine)
-            Dim sFOID As String = ExtractJSONfield("_FOID", sLine)
-            Dim sSPECIFICExportFolder As String = sExportFolder
-            Dim sSpecDOCXfilenameField As String = sNewDOCXFilenameField
-            Dim bOVerRideToFeatureInit As Boolean = False
-            Dim bOverRideToDate As Boolean = False
+        Using sr As StreamReader = New StreamReader(sJFL)
+            Do While sr.Peek <> -1
+                Dim sLine As String = sr.ReadLine()
+                Dim sCLASS As String = ExtractJSONfield("_CLASS", sLine)
+                Dim sFOID As String = ExtractJSONfield("_FOID", sLine)
+                Dim sSPECIFICExportFolder As String = sExportFolder
+                Dim sSpecDOCXfilenameField As String = sNewDOCXFilenameField
+                Dim bOVerRideToFeatureInit As Boolean = False
+                Dim bOverRideToDate As Boolean = False
 
-            OverrideSpecificSettings(sCLASS, sSPECIFICExportFolder, sSpecDOCXfilenameField)
+                OverrideSpecificSettings(sCLASS, sSPECIFICExportFolder, sSpecDOCXfilenameField)
 
-            If sSpecDOCXfilenameField.StartsWith("Feature+") Then
-                bOVerRideToFeatureInit = True
-                sSpecDOCXfilenameField = sSpecDOCXfilenameField.Replace("Feature+", "")
-            End If
-
-            If sSpecDOCXfilenameField.EndsWith("+Date") Then
-                bOverRideToDate = True
-                sSpecDOCXfilenameField = sSpecDOCXfilenameField.Replace("+Date", "")
-            End If
-
-            If sSPECIFICExportFolder.Contains("{") Then sSPECIFICExportFolder = ReplaceFieldToken(sSPECIFICExportFolder, sLine)
-            _sExportFolder = sSPECIFICExportFolder
-
-            _myExportHelper.ReadJPGOptions(sSPECIFICExportFolder)
-            Directory.CreateDirectory(sSPECIFICExportFolder)
-            If sCLASS = "" Then
-                Dim sProject As String = ExtractJSONfield("NAME", sLine)
-                If Not sProject = "" Then
-                    _sProject = ExtractJSONfield("PROJECT", sLine)
-                    sFOID = sProject
+                If sSpecDOCXfilenameField.StartsWith("Feature+") Then
+                    bOVerRideToFeatureInit = True
+                    sSpecDOCXfilenameField = sSpecDOCXfilenameField.Replace("Feature+", "")
                 End If
-            Else
 
-                Dim sFilenamewithoutPath As String = sFOID
-                Dim sCLASSSpecificTemplate As String = FindDOCXTemplate(sCLASS)
-                If File.Exists(sCLASSSpecificTemplate) Then
-                    Dim bProceedWithSave As Boolean = True
-                    If Not sSpecDOCXfilenameField = "" Then
-
-                        If Not GenSpecificFileName(sSpecDOCXfilenameField, sLine) = "" Then sFilenamewithoutPath = GenSpecificFileName(sSpecDOCXfilenameField, sLine)
-
-                    End If
-
-                    If bOVerRideToFeatureInit Then
-                        sFilenamewithoutPath = System.IO.Path.GetFileNameWithoutExtension(sCLASSSpecificTemplate) & "_" & sFilenamewithoutPath
-                    End If
-
-                    If bOverRideToDate Then
-                        sFilenamewithoutPath = sFilenamewithoutPath & "_" & sNiceEditedDate(ExtractJSONfield("_EDITTED", sLine))
-                    End If
-
-                    Dim sFullpath As String = sSPECIFICExportFolder & "\" & sFilenamewithoutPath & System.IO.Path.GetExtension(sDOCX)
-                    If Not IsInsideFolder(sSPECIFICExportFolder, sFullpath) Then bProceedWithSave = False
-                    If bProceedWithSave And _bAllowUserInteact And File.Exists(sFullpath) Then
-                        If MessageBox.Show("Overwrite " & sFullpath, "Console", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No Then bProceedWithSave = False
-                    End If
-
-                    If bProceedWithSave Then
-                        ConvertSingleLineJSONtoDOCX(sLine, sCLASSSpecificTemplate, sFullpath, True)
-
-                        ExtractAnyEmails(sLine, sFullpath)
-                        CopyAnyPhotos(sLine, System.IO.Path.GetDirectoryName(sFullpath))
-                    End If
-
+                If sSpecDOCXfilenameField.EndsWith("+Date") Then
+                    bOverRideToDate = True
+                    sSpecDOCXfilenameField = sSpecDOCXfilenameField.Replace("+Date", "")
                 End If
-            End If
-        Loop
 
-        sr.Close()
+                If sSPECIFICExportFolder.Contains("{") Then sSPECIFICExportFolder = ReplaceFieldToken(sSPECIFICExportFolder, sLine)
+                _sExportFolder = sSPECIFICExportFolder
+
+                _myExportHelper.ReadJPGOptions(sSPECIFICExportFolder)
+                Directory.CreateDirectory(sSPECIFICExportFolder)
+                If sCLASS = "" Then
+                    Dim sProject As String = ExtractJSONfield("NAME", sLine)
+                    If Not sProject = "" Then
+                        _sProject = ExtractJSONfield("PROJECT", sLine)
+                        sFOID = sProject
+                    End If
+                Else
+                    If GetConfigSetting("DXFLINEWALKING") = "1" Or _sProject = "LineWalks" Then _gLineWalking = True
+                    Dim sFilenamewithoutPath As String = sFOID
+                    Dim sCLASSSpecificTemplate As String = FindDOCXTemplate(sCLASS)
+                    If File.Exists(sCLASSSpecificTemplate) Then
+                        Dim bProceedWithSave As Boolean = True
+                        If Not sSpecDOCXfilenameField = "" Then
+
+                            If Not GenSpecificFileName(sSpecDOCXfilenameField, sLine) = "" Then sFilenamewithoutPath = GenSpecificFileName(sSpecDOCXfilenameField, sLine)
+
+                        End If
+
+                        If bOVerRideToFeatureInit Then
+                            sFilenamewithoutPath = System.IO.Path.GetFileNameWithoutExtension(sCLASSSpecificTemplate) & "_" & sFilenamewithoutPath
+                        End If
+
+                        If bOverRideToDate Then
+                            sFilenamewithoutPath = sFilenamewithoutPath & "_" & sNiceEditedDate(ExtractJSONfield("_EDITTED", sLine))
+                        End If
+
+                        Dim sFullpath As String = sSPECIFICExportFolder & "\" & sFilenamewithoutPath & System.IO.Path.GetExtension(sDOCX)
+                        If Not IsInsideFolder(sSPECIFICExportFolder, sFullpath) Then bProceedWithSave = False
+                        If bProceedWithSave And _bAllowUserInteact And File.Exists(sFullpath) Then
+                            If MessageBox.Show("Overwrite " & sFullpath, "Console", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No Then bProceedWithSave = False
+                        End If
+
+                        If bProceedWithSave Then
+                            ConvertSingleLineJSONtoDOCX(sLine, sCLASSSpecificTemplate, sFullpath, True)
+
+                            ExtractAnyEmails(sLine, sFullpath)
+                            CopyAnyPhotos(sLine, System.IO.Path.GetDirectoryName(sFullpath))
+                        End If
+
+                    End If
+                End If
+            Loop
+
+        End Using
         Dim sMasterFilePath As String = GetMyDaldarixFormsFolder() & "\Templates\MasterTemplate.docx"
         If GetConfigSetting("DXFLINEWALKING") = "1" Or _sProject = "LineWalks" Then '=we doing line walking as part of config
             _gLineWalking = True
@@ -944,23 +949,24 @@ Public Class JflToDocxConverter
             Dim i As Integer = 0
             Dim bCheckNext As Boolean = True
             Do Until i >= sect.Body.ChildObjects.Count
-                Try
+                If TypeOf sect.Body.ChildObjects(i) Is Paragraph Then
                     Dim para As Paragraph = CType(sect.Body.ChildObjects(i), Paragraph)
-                    If bCheckNext Then
+                    If bCheckNext And para.Text.Trim = "" Then
                         sect.Paragraphs.Remove(para)
                         i -= 1
                     Else
-                        If para.NextSibling.DocumentObjectType = DocumentObjectType.Paragraph Then
+                        bCheckNext = False
+                        If TypeOf para.NextSibling Is Paragraph AndAlso CType(para.NextSibling, Paragraph).Text.Trim = "" Then
                             Dim nextPara As Paragraph = CType(para.NextSibling, Paragraph)
                             sect.Paragraphs.Remove(nextPara)
                             i -= 1
                         End If
                     End If
 
-                Catch
+                Else
 
                     bCheckNext = False
-                End Try
+                End If
                 i += 1
             Loop
         Next

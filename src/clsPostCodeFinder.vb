@@ -22,6 +22,7 @@ Public Class clsPostCodeFinder
             If sLine Is Nothing Then Exit Do
 
             Dim anList As String() = sLine.Split(","c)
+            If anList.Length < 4 Then Continue Do
 
 
             ' Columns 2 and 3 hold X and Y. Column 0 holds the postcode, whose quotes are removed
@@ -75,9 +76,9 @@ Public Class clsPostCodeFinder
             sFile, dThisDist)
 
             ' An empty result means no file has matched yet, so the first file's result is taken
-            ' whatever its distance.
-            If (sPC = "") Or
-             (dThisDist < dMinimumDistance) Then
+            ' whatever its distance. A file with no rows (distance -1) never replaces a match.
+            If ((sPC = "") Or
+             (dThisDist < dMinimumDistance)) And Not dThisDist = -1 Then
                 sPC = sThisPC
                 dMinimumDistance = dThisDist
                 sFoundInCSV = sFile

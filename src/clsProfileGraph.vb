@@ -162,9 +162,9 @@ Public Class clsProfileGraph
         g.SmoothingMode = Drawing2D.SmoothingMode.AntiAlias
 
         pixBottomAxis = ySize - yMargin
-        ' The gap is rounded to whole pixels. With ySize 600 it is 19, so the top line sits 494 px
-        ' above the axis.
-        Dim lineGap As Integer = (ySize - (yMargin * 2)) / yLines
+        ' The gap keeps its fraction, so the top line sits the whole graph area above the axis, where
+        ' the deepest reading is drawn.
+        Dim lineGap As Double = (ySize - (yMargin * 2)) / yLines
         Dim MarkLocationPen As New Pen(Color.Black, 1)
 
         Dim pixLeftdepthAxis As Integer = xMargin
@@ -211,6 +211,11 @@ Public Class clsProfileGraph
 
         'get mp chainage and depth
         Dim chndepth = LoadChnDepth(sJFL)
+        If chndepth.Count = 0 OrElse chndepth.Last.X = chndepth.First.X Then
+            g.Dispose()
+            bmp.Dispose()
+            Return False
+        End If
 
 
         'convert to pix
@@ -239,6 +244,7 @@ Public Class clsProfileGraph
         g.Dispose()
 
         bmp.Save(IO.Path.GetFullPath(sJPG))
+        bmp.Dispose() : MarkLocationPen.Dispose() : PipePen.Dispose() : GasPen.Dispose() : markerfont.Dispose() : gpfont.Dispose()
 
         Return True
 

@@ -4,7 +4,7 @@ Public Class JobTests
     <Fact>
     Public Sub FeatureReports_OneFilledReportPerRecord()
         Reset()
-        WriteDocx(Path.Combine(Templates, "Valve.docx"), P("Valve {FOID} at {X} {POSTCODE}") & Tbl("Checked|{Checked}", "Photo|{IMAGE:Photo1:2:}", "Map|{IMAGE:LocationMapJPG#2500:2:}") & Tbl("{Missing}<DeleteTableIfBlank>"))
+        WriteDocx(Path.Combine(Templates, "Valve.docx"), P("Valve {FOID} at {X} {POSTCODE}") & Tbl("Checked|{Checked}", "Photo|{IMAGE:Photo1:2:}", "Half|{IMAGE:Photo1:2:0.5:}", "Map|{IMAGE:LocationMapJPG#2500:2:}") & Tbl("{Missing}<DeleteTableIfBlank>"))
         WriteFile(Path.Combine(DataFolder, "Desktop", "Data", "K-DOCX.TXT"), "Valve-DOCNAME,Feature+Name")
         WriteFile(Path.Combine(DataFolder, "Desktop", "Data", "PostCodes", "a.csv"), """AB1 1AA"",x,100,200", """CD2 2CD"",x,300,400")
         SavePicture(Path.Combine(DataFolder, "Desktop", "ImageLibrary", "P1.JPG"))
@@ -15,7 +15,10 @@ Public Class JobTests
 
         Assert.True(NewConverter(lstMaps).ConvertJFLtoDOCX(sJFL, Path.Combine(OutFolder, "Job.docx")))
 
-        Assert.Equal("Valve V-1 at 101.500 AB1 1AA" & vbLf & "Checked|√" & vbLf & "Photo|[picture]" & vbLf & "Map|[picture]", DocxText(Path.Combine(JobFiles, "Valve_First.docx")))
+        Assert.Equal("Valve V-1 at 101.500 AB1 1AA" & vbLf & "Checked|√" & vbLf & "Photo|[picture]" & vbLf & "Half|[picture]" & vbLf & "Map|[picture]", DocxText(Path.Combine(JobFiles, "Valve_First.docx")))
+        Using doc As WordprocessingDocument = WordprocessingDocument.Open(Path.Combine(JobFiles, "Valve_First.docx"), False)
+            Assert.Contains(New Size(40, 15), doc.MainDocumentPart.ImageParts.Select(Function(part) New Bitmap(part.GetStream()).Size))
+        End Using
         Assert.StartsWith("Valve V-2 at 299.000 CD2 2CD" & vbLf & "Checked|No" & vbLf & "Photo|" & vbLf, DocxText(Path.Combine(JobFiles, "Valve_Second.docx")))
         Assert.Equal({"POINT (101.5 201 3) 1:2500", "POINT (299 401 3) 1:2500"}, lstMaps)
         Assert.True(File.Exists(Path.Combine(JobFiles, "P1.JPG")))
@@ -137,8 +140,9 @@ Public Class JobTests
 
         Assert.True(NewConverter(New List(Of String)).ConvertJFLtoBRIRERACombined(sJFL, sTemplate, sFinal))
 
-        Assert.Equal("header:Order P77Job GlenBy patHas Crew, Timber" & vbLf & "Num|Code|Urgency|X|Y" & vbLf & "7|HC|U1|100|201" & vbLf & "8|HC|U1|101|201" & vbLf & "" & vbLf &
-                     "Num|Code|Urgency|X|Y" & vbLf & "9|HC|U1|5|6" & vbLf, DocxText(sFinal))
+        Dim headings = Function(iCount As Integer) String.Concat(Enumerable.Repeat("Heading" & vbLf, iCount))
+        Assert.Equal("header:Order P77Job GlenBy patHas Crew, Timber" & vbLf & headings(3) & "Num|Code|Urgency|X|Y" & vbLf & "7|HC|U1|100|201" & vbLf & "8|HC|U1|101|201" & vbLf & "" & vbLf &
+                     headings(8) & "Timber" & vbLf & headings(1) & "Num|Code|Urgency|X|Y" & vbLf & "9|HC|U1|5|6" & vbLf, DocxText(sFinal))
         Assert.Contains("(7 | HC | U1 | 100 | 201) Tj", File.ReadAllText(Path.Combine(OutFolder, "Final.PDF")))
     End Sub
 
@@ -147,6 +151,7 @@ Public Class JobTests
         Dim sFolder As String = Path.Combine(OutFolder, "PostCodes")
         WriteFile(Path.Combine(sFolder, "a.csv"), """AB1 1AA"",x,100,200", """AB1 1AB"",x,300,400")
         WriteFile(Path.Combine(sFolder, "b.csv"), """CD2 2CD"",x,110,210")
+        WriteFile(Path.Combine(sFolder, "c.csv"))
 
         Assert.Equal("CD2 2CD", New clsPostCodeFinder(sFolder).FindPostCode(108, 208))
     End Sub
@@ -162,6 +167,7 @@ Public Class JobTests
         Dim sJPG As String = Path.Combine(OutFolder, "profile.jpg")
 
         Assert.True(New clsProfileGraph().GenProfile(sJFL, sJPG, 600, 300))
+        Assert.False(New clsProfileGraph().GenProfile(WriteFile(Path.Combine(OutFolder, "one.jfl"), JobHeader, "{_CLASS:""RD8K"",_GEOM:""POINT (10 1)"",Depth:""1.3""},"), Path.Combine(OutFolder, "one.jpg"), 600, 300))
 
         ' Chainages 10, 50 and 150 lie at x 170, 244 and 430; depths 1.3, 0.65 and 0 at y 50, 150 and 250.
         Using bmp As New Bitmap(New MemoryStream(File.ReadAllBytes(sJPG)))

@@ -117,7 +117,7 @@ Public Class RuleTests
     Public Sub ConvertJFLtoBRIRERACombined_NoHazardsIdentified()
         Reset()
         Dim sTemplate As String = Path.Combine(OutFolder, "Hazards.docx")
-        Dim sTable As String = P("Heading") & Tbl("Num|Code")
+        Dim sTable As String = P("") & Tbl("Num|Code")
         WriteDocx(sTemplate, String.Concat(Enumerable.Repeat(sTable, 11)) & SectionEnd(False) & String.Concat(Enumerable.Repeat(sTable, 3)) & SectionEnd(False) & sTable & SectionEnd(False) & sTable)
         Dim sJFL As String = WriteFile(Path.Combine(OutFolder, "hazards.jfl"), "{NAME:""MV Hazard Glen"",USER:""pat""},")
 
