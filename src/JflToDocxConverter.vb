@@ -614,6 +614,7 @@ Public Class JflToDocxConverter
             sJFL = sSingleJFL
         End If
         If GetConfigSetting("DOCXWARNOVERWRITE") = "1" Then _bAllowUserInteact = True
+        If GetConfigSetting("DXFLINEWALKING") = "1" Then _gLineWalking = True
 
         Using sr As StreamReader = New StreamReader(sJFL)
             Do While sr.Peek <> -1
@@ -646,10 +647,11 @@ Public Class JflToDocxConverter
                     Dim sProject As String = ExtractJSONfield("NAME", sLine)
                     If Not sProject = "" Then
                         _sProject = ExtractJSONfield("PROJECT", sLine)
+                        If _sProject = "LineWalks" Then _gLineWalking = True
                         sFOID = sProject
                     End If
                 Else
-                    If GetConfigSetting("DXFLINEWALKING") = "1" Or _sProject = "LineWalks" Then _gLineWalking = True
+
                     Dim sFilenamewithoutPath As String = sFOID
                     Dim sCLASSSpecificTemplate As String = FindDOCXTemplate(sCLASS)
                     If File.Exists(sCLASSSpecificTemplate) Then
@@ -956,8 +958,8 @@ Public Class JflToDocxConverter
                         i -= 1
                     Else
                         bCheckNext = False
-                        If TypeOf para.NextSibling Is Paragraph AndAlso CType(para.NextSibling, Paragraph).Text.Trim = "" Then
-                            Dim nextPara As Paragraph = CType(para.NextSibling, Paragraph)
+                        Dim nextPara As Paragraph = TryCast(para.NextSibling, Paragraph)
+                        If nextPara IsNot Nothing AndAlso nextPara.Text.Trim = "" Then
                             sect.Paragraphs.Remove(nextPara)
                             i -= 1
                         End If
