@@ -54,8 +54,6 @@ Public Class JflToDocxConverter
 
     Private Function UpDateParagraphText(ByVal myPara As Spire.Doc.Documents.Paragraph, ByVal sJSON As String) As String
         Dim sText As String = myPara.Text
-        Dim iDefaultScale As Double = 4
-        Dim iBarType As Integer = 0
 
         If Not sText.Contains("{") Then Return sText
         Debug.Print(sText)
@@ -79,25 +77,19 @@ Public Class JflToDocxConverter
 
             End If
             If sImgType.StartsWith("LocationMapJPG") Then
-                Dim iDefaultScale25 As Integer = getCSVFieldI(1, sImgType, "#")
-                sImageFilename = _sExportFolder & "\" & ExtractJSONfield("_FOID", sJSON) & "-" & iDefaultScale25.ToString & "-Map.JPG"
+                Dim iMapScale As Integer = getCSVFieldI(1, sImgType, "#")
+                sImageFilename = _sExportFolder & "\" & ExtractJSONfield("_FOID", sJSON) & "-" & iMapScale.ToString & "-Map.JPG"
                 If IsInsideFolder(_sExportFolder, sImageFilename) Then
-                    RaiseEvent eRequestMap(ExtractJSONfield("_GEOM", sJSON), iDefaultScale25, sImageFilename)
+                    RaiseEvent eRequestMap(ExtractJSONfield("_GEOM", sJSON), iMapScale, sImageFilename)
                 Else
                     sImageFilename = ""
                 End If
             End If
 
             If sImgType.StartsWith("PrintFixedJPG") Then
-                Dim iDefaultScale2 As Integer = getCSVFieldI(1, sImgType, "#")
-                sImageFilename = GetTempFolder() & "\Print-" & iDefaultScale2.ToString & "-Map.JPG"
-                RaiseEvent eRequestMap("MAINTAIN", iDefaultScale2, sImageFilename)
-            End If
-
-            If sImgType.StartsWith("MapJPG") Then
-                Dim iDefaultScale2g As Integer = getCSVFieldI(1, sImgType, "#")
-
-
+                Dim iMapScale As Integer = getCSVFieldI(1, sImgType, "#")
+                sImageFilename = GetTempFolder() & "\Print-" & iMapScale.ToString & "-Map.JPG"
+                RaiseEvent eRequestMap("MAINTAIN", iMapScale, sImageFilename)
             End If
 
             If File.Exists(sImageFilename) Then
@@ -133,7 +125,6 @@ Public Class JflToDocxConverter
 
 
             sText = ""
-            iBarType = 0
         Else
             Dim bDoBarCode As Boolean = False
             Do Until False
@@ -157,7 +148,6 @@ Public Class JflToDocxConverter
                 If sFieldValue = "Tick" Then sFieldValue = "√"
                 If sLabel = "POSTCODE" Then sFieldValue = LookUpPostcode(ExtractJSONfield("_GEOM", sJSON))
                 sText = sText.Substring(0, iStart) & sFieldValue & sText.Substring(iEnd + 1)
-                Dim bReplaced As Boolean = True
             Loop
 
             myPara.Text = sText
