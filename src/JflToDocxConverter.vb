@@ -20,9 +20,9 @@ Public Class JflToDocxConverter
     Dim _sProject As String = ""
     Dim _sExportFolder As String = ""
     Dim _SourceJFL As String = ""
-    Dim _bAllowUserInteact As Boolean = False
+    Dim _bAllowUserInteract As Boolean = False
 
-    Private Shared Function GetFromGeomtry(ByVal sFieldName As String, ByVal sGEOM As String)
+    Private Shared Function GetFromGeometry(ByVal sFieldName As String, ByVal sGEOM As String)
         Dim myPTln As New Point3D
         If sGEOM.StartsWith("POINT") Then
             myPTln = WKTtoPT(sGEOM)
@@ -137,7 +137,7 @@ Public Class JflToDocxConverter
 
 
                 If sLabel = "X" Or sLabel = "Y" Or sLabel = "Z" Then
-                    sFieldValue = GetFromGeomtry(sLabel, ExtractJSONfield("_GEOM", sJSON))
+                    sFieldValue = GetFromGeometry(sLabel, ExtractJSONfield("_GEOM", sJSON))
                 End If
 
                 If sLabel = "FOID" Then
@@ -313,9 +313,9 @@ Public Class JflToDocxConverter
         Dim iDocxFilesCount As Integer = 0
         'FIrst search project folders
         If Not _sProject = "" Then
-            Dim sTempFolder As String = GetMyDaldarixFormsFolder() & "\Templates\" & _sProject
-            If Directory.Exists(sTempFolder) Then
-                docxFiles = Directory.GetFiles(sTempFolder, "*" & sCLASS & "*.docx")
+            Dim sTemplateFolder As String = GetMyDaldarixFormsFolder() & "\Templates\" & _sProject
+            If Directory.Exists(sTemplateFolder) Then
+                docxFiles = Directory.GetFiles(sTemplateFolder, "*" & sCLASS & "*.docx")
                 iDocxFilesCount = docxFiles.Count
             End If
 
@@ -323,8 +323,8 @@ Public Class JflToDocxConverter
 
         'If none in project folders search root forms
         If iDocxFilesCount = 0 Then
-            Dim sTempFolder As String = GetMyDaldarixFormsFolder() & "\Templates"
-            If Directory.Exists(sTempFolder) Then
+            Dim sTemplateFolder As String = GetMyDaldarixFormsFolder() & "\Templates"
+            If Directory.Exists(sTemplateFolder) Then
                 docxFiles = Directory.GetFiles(GetMyDaldarixFormsFolder() & "\Templates", "*" & sCLASS & "*.docx")
                 iDocxFilesCount = docxFiles.Count
             End If
@@ -603,7 +603,7 @@ Public Class JflToDocxConverter
             Dim sSingleJFL As String = CombineToSingleRecord(sJFL, sCONVERTSINGLEDOCXFORMTYPE)
             sJFL = sSingleJFL
         End If
-        If GetConfigSetting("DOCXWARNOVERWRITE") = "1" Then _bAllowUserInteact = True
+        If GetConfigSetting("DOCXWARNOVERWRITE") = "1" Then _bAllowUserInteract = True
         If GetConfigSetting("DXFLINEWALKING") = "1" Then _gLineWalking = True
 
         Using sr As StreamReader = New StreamReader(sJFL)
@@ -662,7 +662,7 @@ Public Class JflToDocxConverter
 
                         Dim sFullpath As String = sSPECIFICExportFolder & "\" & sFilenamewithoutPath & System.IO.Path.GetExtension(sDOCX)
                         If Not IsInsideFolder(sSPECIFICExportFolder, sFullpath) Then bProceedWithSave = False
-                        If bProceedWithSave And _bAllowUserInteact And File.Exists(sFullpath) Then
+                        If bProceedWithSave And _bAllowUserInteract And File.Exists(sFullpath) Then
                             If MessageBox.Show("Overwrite " & sFullpath, "Console", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No Then bProceedWithSave = False
                         End If
 
@@ -690,7 +690,7 @@ Public Class JflToDocxConverter
                 iLineWalking = 2
                 Dim bDoCompilation As Boolean = True
 
-                If _bAllowUserInteact Then
+                If _bAllowUserInteract Then
                     'should we delete individual files
                     bDelIndividual = False
                     If MessageBox.Show("Compile master document?", "Console", MessageBoxButtons.YesNo, MessageBoxIcon.Question) = DialogResult.No Then bDoCompilation = False
@@ -1175,11 +1175,11 @@ Public Class JflToDocxConverter
         sJSOn &= "," & ExportHelper.mkJSONpair("DATE", pelritoUtils.StandardDate(Date.Now, False))
         sJSOn &= "," & ExportHelper.mkJSONpair("APPVER", "1.06")
         sJSOn &= "," & ExportHelper.mkJSONpair("REPORTSUM", sReportContains)
-        Dim sTempFolder As String = System.IO.Path.GetDirectoryName(sFinalDOCX) & "\temp.docx"
+        Dim sTempFilename As String = System.IO.Path.GetDirectoryName(sFinalDOCX) & "\temp.docx"
 
-        pelritoUtils.CopyFile(sFinalDOCX, sTempFolder)
+        pelritoUtils.CopyFile(sFinalDOCX, sTempFilename)
 
-        ConvertSingleLineJSONtoHeader(sJSOn, sTempFolder, sFinalDOCX)
+        ConvertSingleLineJSONtoHeader(sJSOn, sTempFilename, sFinalDOCX)
     End Sub
     Private Function FindFOID(ByVal sLines As String(), ByVal sFOID As String) As String
         For Each sLine As String In sLines
@@ -1274,16 +1274,16 @@ Public Class JflToDocxConverter
 
         Next
         w.Close()
-        Dim sTempFolder As String = System.IO.Path.GetDirectoryName(sFinalDOCX) & "\temp.docx"
+        Dim sTempFilename As String = System.IO.Path.GetDirectoryName(sFinalDOCX) & "\temp.docx"
 
-        pelritoUtils.CopyFile(sFinalDOCX, sTempFolder)
+        pelritoUtils.CopyFile(sFinalDOCX, sTempFilename)
 
         If iCountTotal > 0 And bOKToProcess Then
 
-            ConvertTabletoDOCX(sJRPTFilename, sTempFolder, sFinalDOCX, iSection, iTable)
+            ConvertTabletoDOCX(sJRPTFilename, sTempFilename, sFinalDOCX, iSection, iTable)
             If bRemovecell12 Then MergeTableCellstoDOCX(sFinalDOCX, iSection, iTable, 0, 1, -1)
         Else
-            RemoveTableFromDOCX(sTempFolder, sFinalDOCX, iSection, iTable)
+            RemoveTableFromDOCX(sTempFilename, sFinalDOCX, iSection, iTable)
             iCountTotal = 0
         End If
 
@@ -1347,25 +1347,25 @@ Public Class JflToDocxConverter
         iCountNonCrewHazards += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 1, 2, "Unrecorded Pole", "HazardNum,P:HazardCode,PoleDuty,PoleCode,Conductor,Phase,Comments", "", True)
         iCountNonCrewHazards += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 1, 1, "Unrecorded Networks", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,NetworkType,MPRN,RMNumber", "", True)
         iCountNonCrewHazards += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 1, 0, "Building conflict", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,SpanCount,BuildingType,OtherBuildingType", "", True)
-        Dim iCoulntTimber As Integer = 0
-        iCoulntTimber += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 2, 0, "Dangerous Timber", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,Timber Metres,Plantation,Owner,Name", "", True)
+        Dim iCountTimber As Integer = 0
+        iCountTimber += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 2, 0, "Dangerous Timber", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,Timber Metres,Plantation,Owner,Name", "", True)
         Dim iCountScantrepo As Integer = 0
         If Not bIsInventory Then iCountScantrepo += ExtractESBhazardAsTable(sJFL, sFinalDOCX, 3, 0, "Replace Pole", "HazardNum,P:HazardCode,P:UrgencyCode,X,Y,NearestPoleNumber,NearestSubSwitchingNo,Comments,Photo1+Photo2+Photo3,ScantrepoPole,ReplacementPoleCode,XarmDesc,DiscOrPin,InsulatorQuantity", "ScantrepoPole:" & Chr(34) & "Yes" & Chr(34), True)
-        Dim sArmForces As String = ""
-        If iCountHazardsFound > 0 Then sArmForces &= "Crew,"
-        If iCountNonCrewHazards > 0 Then sArmForces &= " EO,"
-        If iCoulntTimber > 0 Then sArmForces &= " Timber,"
-        If iCountScantrepo > 0 Then sArmForces &= " Scantrepo,"
-        sArmForces = sArmForces.Trim(",")
+        Dim sReportContains As String = ""
+        If iCountHazardsFound > 0 Then sReportContains &= "Crew,"
+        If iCountNonCrewHazards > 0 Then sReportContains &= " EO,"
+        If iCountTimber > 0 Then sReportContains &= " Timber,"
+        If iCountScantrepo > 0 Then sReportContains &= " Scantrepo,"
+        sReportContains = sReportContains.Trim(",")
 
         If iCountScantrepo = 0 Then RemoveDOCXSection(sFinalDOCX, 3)
-        If iCoulntTimber = 0 Then RemoveDOCXSection(sFinalDOCX, 2)
+        If iCountTimber = 0 Then RemoveDOCXSection(sFinalDOCX, 2)
         If iCountNonCrewHazards = 0 Then RemoveDOCXSection(sFinalDOCX, 1)
-        If iCountHazardsFound = 0 And iCountNonCrewHazards + iCoulntTimber + iCountScantrepo > 0 Then RemoveDOCXSection(sFinalDOCX, 0)
+        If iCountHazardsFound = 0 And iCountNonCrewHazards + iCountTimber + iCountScantrepo > 0 Then RemoveDOCXSection(sFinalDOCX, 0)
 
-        ExtractBRIRERAJobHeaderAsTable(sJFL, sFinalDOCX, sArmForces)
+        ExtractBRIRERAJobHeaderAsTable(sJFL, sFinalDOCX, sReportContains)
         RemoveDoubleSpacing(sFinalDOCX)
-        If iCountHazardsFound + iCountNonCrewHazards + iCoulntTimber + iCountScantrepo = 0 Then AddTextToSection(sFinalDOCX, 0, "No Hazards identified")
+        If iCountHazardsFound + iCountNonCrewHazards + iCountTimber + iCountScantrepo = 0 Then AddTextToSection(sFinalDOCX, 0, "No Hazards identified")
         ConvertToPdf(sFinalDOCX, System.IO.Path.ChangeExtension(sFinalDOCX, ".PDF"))
 
         Return True

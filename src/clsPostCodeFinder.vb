@@ -21,15 +21,15 @@ Public Class clsPostCodeFinder
 
             If sLine Is Nothing Then Exit Do
 
-            Dim anList As String() = sLine.Split(","c)
-            If anList.Length < 4 Then Continue Do
+            Dim sColumns As String() = sLine.Split(","c)
+            If sColumns.Length < 4 Then Continue Do
 
 
             ' Columns 2 and 3 hold X and Y. Column 0 holds the postcode, whose quotes are removed
             ' below.
-            Dim dLine_X As Double = pelritoUtils.ToDouble(anList(2))
+            Dim dLine_X As Double = pelritoUtils.ToDouble(sColumns(2))
 
-            Dim dLine_Y As Double = pelritoUtils.ToDouble(anList(3))
+            Dim dLine_Y As Double = pelritoUtils.ToDouble(sColumns(3))
 
 
             Dim dDist As Double = pelritoMaths.GetDist(dX, dY,
@@ -39,7 +39,7 @@ Public Class clsPostCodeFinder
             ' candidate. Later rows replace it only when strictly nearer, so ties keep the earlier
             ' row.
             If dDist < dMinimumDistance Or dMinimumDistance = -1 Then
-                Dim sPostCode As String = anList(0)
+                Dim sPostCode As String = sColumns(0)
 
                 dMinimumDistance = dDist
 

@@ -126,7 +126,7 @@ Public Class clsProfileGraph
         Dim firstChn = chndep.First.X
         ' This is the chainage span. It needs at least one point and two different chainages, or
         ' the ratio below has no finite value.
-        Dim lastchn = chndep.Last.X - chndep.First.X
+        Dim chainageSpan = chndep.Last.X - chndep.First.X
 
         ' 26 scale lines of 50 mm each make 1300 mm, which matches 1.3 when depth is in metres.
         Dim yMax As Double = 1.3
@@ -138,7 +138,7 @@ Public Class clsProfileGraph
 
         For Each pt In chndep
             Dim pix As New Point
-            Dim chainageRatio = (pt.X - firstChn) / lastchn
+            Dim chainageRatio = (pt.X - firstChn) / chainageSpan
             pix.X = iChainageStart + (chainageRatio * iChainageWidth)
             ' Deeper readings are pinned to the top of the graph.
             If pt.Y > yMax Then pt.Y = yMax
