@@ -582,7 +582,6 @@ Public Class JflToDocxConverter
 
     Public Function ConvertJFLtoDOCX(ByVal sJFL As String, ByVal sDOCX As String) As Boolean
         Dim sExportFolder As String = System.IO.Path.GetDirectoryName(sDOCX) & "\" & System.IO.Path.GetFileNameWithoutExtension(sDOCX) & "_Files"
-        Dim iLineWalking As Integer = 0
         Dim iCombineMode As Integer = 0
         Dim bDeleteCombinedFile As Boolean = False
         iCombineMode = ToInt(GetConfigSetting("DOCXCOMBINERELATIONS"))
@@ -681,13 +680,11 @@ Public Class JflToDocxConverter
         Dim sMasterFilePath As String = GetMyDaldarixFormsFolder() & "\Templates\MasterTemplate.docx"
         If GetConfigSetting("DXFLINEWALKING") = "1" Or _sProject = "LineWalks" Then '=we doing line walking as part of config
             _gLineWalking = True
-            iLineWalking = 1
             CompileMasterLineWalkingDocument(sExportFolder)
             GenerateSummaryFiles(sJFL, sExportFolder)
         Else 'not line walking
             If File.Exists(sMasterFilePath) Then
                 Dim bDelIndividual As Boolean = True
-                iLineWalking = 2
                 Dim bDoCompilation As Boolean = True
 
                 If _bAllowUserInteract Then
@@ -789,10 +786,7 @@ Public Class JflToDocxConverter
 
         Dim doc As Document = New Document()
         doc.LoadFromFile(sMasterTemplate)
-        Dim sJobList As String = ""
-        Dim sFOID As String = ""
         For Each sFile As String In lsFiles
-            Dim sDOCXfilename As String = Path.GetFileName(sFile)
             Dim doc1 As Document = New Document()
             doc1.LoadFromFile(sFile)
 
@@ -819,7 +813,6 @@ Public Class JflToDocxConverter
         If doc.Sections.Count = 0 Then doc.AddSection()
         Dim sPrevJobNumber As String = ""
         Dim sJobNumber As String = ""
-        Dim iIndex As Integer
         For Each sFile As String In lsFiles
             Dim sDOCXfilename As String = Path.GetFileName(sFile)
 
@@ -834,7 +827,6 @@ Public Class JflToDocxConverter
 
                     If Not sPrevJobNumber = "" Then
                         doc.AddSection.AddParagraph.AppendText("Appendix - " & sJobNumber)
-                        iIndex = 0
                     End If
 
                 End If
