@@ -325,7 +325,7 @@ Public Class JflToDocxConverter
         If iDocxFilesCount = 0 Then
             Dim sTemplateFolder As String = GetMyDaldarixFormsFolder() & "\Templates"
             If Directory.Exists(sTemplateFolder) Then
-                docxFiles = Directory.GetFiles(GetMyDaldarixFormsFolder() & "\Templates", "*" & sCLASS & "*.docx")
+                docxFiles = Directory.GetFiles(sTemplateFolder, "*" & sCLASS & "*.docx")
                 iDocxFilesCount = docxFiles.Count
             End If
         End If
@@ -679,7 +679,6 @@ Public Class JflToDocxConverter
         End Using
         Dim sMasterFilePath As String = GetMyDaldarixFormsFolder() & "\Templates\MasterTemplate.docx"
         If GetConfigSetting("DXFLINEWALKING") = "1" Or _sProject = "LineWalks" Then '=we doing line walking as part of config
-            _gLineWalking = True
             CompileMasterLineWalkingDocument(sExportFolder)
             GenerateSummaryFiles(sJFL, sExportFolder)
         Else 'not line walking

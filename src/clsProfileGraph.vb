@@ -124,7 +124,7 @@ Public Class clsProfileGraph
         Dim lpts As New List(Of Point)
 
         Dim firstChn = chndep.First.X
-        ' This is the chainage span. It needs at least one point and two different chainages, or
+        ' The span needs at least one point and two different chainages, or
         ' the ratio below has no finite value.
         Dim chainageSpan = chndep.Last.X - chndep.First.X
 
